@@ -284,7 +284,8 @@ Friend Class TdsSession
         W.Bytes(TokenColMetadata)
         W.UInt16(Reader.FieldCount)
         For i As Integer = 0 To Reader.FieldCount - 1
-            Types(i) = ColumnTypeOf(Declared(i), Rows.Select(Function(r) r(i)).FirstOrDefault(Function(v) Not IsDBNull(v)))
+            Dim Column As Integer = i
+            Types(i) = ColumnTypeOf(Declared(i), Rows.Select(Function(r) r(Column)).FirstOrDefault(Function(v) Not IsDBNull(v)))
             W.Bytes(0, 0, 0, 0, &H9, 0)
             Select Case Types(i)
                 Case ColumnType.Int : W.Bytes(&H26, 4)
