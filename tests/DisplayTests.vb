@@ -7,6 +7,12 @@ Imports System.Web.UI.WebControls
 Public Class DisplayTests
     Private ReadOnly Quota As New HtmlTableCell, Net As New HtmlTableCell, Used As New HtmlTableCell, Remain As New HtmlTableCell
 
+    Public Sub New()
+        ' Mono's default encoder starts System.Web's configuration in this domain, which then no
+        ' longer reads this assembly's settings (PanelDB): a plain encoder keeps them.
+        Util.HttpEncoder.Current = New Util.HttpEncoder()
+    End Sub
+
     Private Function Cells() As String
         Return Quota.InnerText & "|" & Net.InnerText & "|" & Used.InnerText & "|" & Remain.InnerText
     End Function
