@@ -2587,13 +2587,13 @@ Public Class ExchangeHelper
                 dr("Type") = [Enum].Parse(GetType(DistributionListType), dr("DistributionListType")).ToString.Replace("DistributionGroup", "")
                 dr("PrimaryEmail") = dr("PrimaryEmailAddress")
                 dr("Requireallsendersareauthenticated") = dr("RequireSenderAuthentication")
-                If Not IsDBNull(dr("ManagerEmails")) Then
-                    If Not String.IsNullOrEmpty(dr("ManagerEmails")) Then
+                If Not IsDBNull(dr("ManagerUPN")) Then
+                    If Not String.IsNullOrEmpty(dr("ManagerUPN")) Then
                         Dim ManagerEmails As String = ""
                         ' Manager entries are comma-separated "name×email" pairs, and the part
                         ' after "×" is kept. For example, "Ann×a@x,Bob×b@x" gives "a@x;b@x". An
                         ' entry without "×" throws and aborts the export.
-                        For Each ManagerUPN As String In dr("ManagerEmails").ToString.Split(",")
+                        For Each ManagerUPN As String In dr("ManagerUPN").ToString.Split(",")
                             ManagerEmails &= ManagerUPN.Split("×")(1) & ","
                         Next
                         dr("ManagerEmails") = ManagerEmails.Trim(",").Replace(",", ";")

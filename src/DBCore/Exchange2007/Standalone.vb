@@ -49,7 +49,7 @@ Namespace Global.RendaVik.MachPanel.DBCore.Exchange2007
 
         ''' <summary>The lists with their members and managers as "name×email" entries; "No records found." when none.</summary>
         Public Shared Function GetDistributionListForExport(ByVal OrganizationId As Integer) As DataTable
-            Return General.GetRecords(Nothing, "SELECT DistListName, EmailAddress AS PrimaryEmailAddress, GroupMembers, ManagerUPN, ManagerUPN AS ManagerEmails, EmailAddresses, DistributionListType, RequireSenderAuthentication FROM DistributionLists WHERE OrganizationID = @OrganizationID ORDER BY DistListName", "@OrganizationID", OrganizationId)
+            Return General.GetRecords(Nothing, "SELECT DistListName, EmailAddress AS PrimaryEmailAddress, GroupMembers, ManagerUPN, EmailAddresses, DistributionListType, RequireSenderAuthentication FROM DistributionLists WHERE OrganizationID = @OrganizationID ORDER BY DistListName", "@OrganizationID", OrganizationId)
         End Function
 
         ''' <summary>Forwarding of every mailbox of the hosting ("0": all hostings) with its owners.</summary>
