@@ -1,14 +1,6 @@
 ''' <summary>
-''' Carries the quota check that failed to the handlers of QuotaFailedEventHandler.
+''' The event data of QuotaFailedEventHandler: a quota check that failed.
 ''' </summary>
 Public Class QuotaCheckEventArgs
     Inherits EventArgs
-
-    Public Property ResourceName As String
-    Public Property Message As String
-
-    Public Sub New(ByVal ResourceName As String, ByVal Message As String)
-        Me.ResourceName = ResourceName
-        Me.Message = Message
-    End Sub
 End Class

@@ -102,6 +102,7 @@ Public Class PstTests
         Assert.Equal("Removed | 5 | Mailbox Export PST job is cancelled", Row("SELECT p.Status, j.StatusId, j.LastLogEntry FROM PSTJobs p JOIN ExchangeGroupJobs j ON j.JobId = p.JobId WHERE p.JobId = @JobId", JobId))
         Assert.Throws(Of InvalidOperationException)(Sub() Server.GetRequestStatus("J" & JobId.Replace("-", "")))
         Assert.Single(TestDb.Query("SELECT * FROM AuditLog WHERE LogMessage = 'Export PST job for mailbox [Alice Smith - alice@acme.test] cancelled successfully. Parameters: Emails=a@x.test'").Rows)
+        Assert.Equal("Cannot resume job, job is Removed", Assert.Throws(Of Exception)(Sub() ExchangeHelper.ResumePSTJob(JobId)).Message)
     End Sub
 
     <Fact>
