@@ -1,9 +1,5 @@
 ''' <summary>The export tables; customer and reseller logins run on the hosted page with their session role.</summary>
 Public Class ExportTests
-    Private Shared Function Columns(ByVal Table As DataTable) As String
-        Return String.Join("|", Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
-    End Function
-
     <Fact>
     Public Sub GetDataToExportMailboxPermissions_ExportsOneOrganization()
         Dim Tables As Dictionary(Of String, DataTable) = ExchangeHelper.GetDataToExportMailboxPermissions("100")

@@ -83,11 +83,11 @@ Public Class TestPage
                 Response.Write("[result=" & ExchangeHelper.AddMailboxAllowed(Arg("type"), "7", "1", "10", Arg("client") = "1", Me) & "]")
             Case "ExportPermissions"
                 For Each Table As KeyValuePair(Of String, DataTable) In ExchangeHelper.GetDataToExportMailboxPermissions(Arg("org"), CustomerId:=CInt(Arg("customer")))
-                    Response.Write("[" & Table.Key & ":" & String.Join("|", Table.Value.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName)) & ":" & Table.Value.Rows.Count & "]")
+                    Response.Write("[" & Table.Key & ":" & TestDb.Columns(Table.Value) & ":" & Table.Value.Rows.Count & "]")
                 Next
             Case "ExportForwarding"
                 Dim Table As DataTable = ExchangeHelper.GetDataToExportMailboxForwarding(Arg("hosting"), CustomerId:=CInt(Arg("customer")))
-                Response.Write("[" & String.Join("|", Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName)) & ":" & Table.Rows.Count & "]")
+                Response.Write("[" & TestDb.Columns(Table) & ":" & Table.Rows.Count & "]")
         End Select
     End Sub
 End Class
@@ -108,4 +108,9 @@ Public Module TestDb
     Public Sub Execute(ByVal Sql As String)
         Query(Sql)
     End Sub
+
+    ''' <summary>The table's column names joined by "|".</summary>
+    Public Function Columns(ByVal Table As DataTable) As String
+        Return String.Join("|", Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+    End Function
 End Module

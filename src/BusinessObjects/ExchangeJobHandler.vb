@@ -19,7 +19,7 @@ Namespace BusinessObjects
             End If
             Dim Kind As String = If(JobType = 53, "Export", "Import")
             Dim Name As String = Standalone.RequestName(JobId, JobType)
-            Dim PSTJob As DataTable = General.GetTable(Nothing, "SELECT * FROM PSTJobs WHERE JobId = @JobId", "@JobId", JobId)
+            Dim PSTJob As DataTable = Standalone.FindPSTJob(JobId)
             If PSTJob.Rows.Count = 0 Then
                 Dim Mailbox As DataRow = General.GetRecords(Nothing, "SELECT m.MailboxID, m.UPN, o.SGMemberId FROM Mailboxes m JOIN Organizations o ON o.OrganizationID = m.OrganizationID WHERE m.MailboxID = @MailboxID", "@MailboxID", Job("AccountId")).Rows(0)
                 Standalone.ExchangeServerOf(Mailbox("SGMemberId")).NewRequest(Kind, Name, Mailbox("UPN"), Standalone.PSTFilePath(JobId, JobType))
@@ -44,7 +44,7 @@ Namespace BusinessObjects
                 Case Else : Status = MailboxPSTJobStatus.Processing
             End Select
             Dim Comment As String = "Mailbox " & Kind.ToLower & " request " & Name & " is " & ServerStatus & "."
-            General.Execute(Nothing, "UPDATE PSTJobs SET Status = @Status, StatusComments = @Comment WHERE JobId = @JobId", "@Status", Status.ToString, "@Comment", Comment, "@JobId", JobId)
+            Standalone.UpdatePSTJobStatus(JobId, Status, Comment)
             Standalone.UpdateJobStatus(JobId, JobStatus, Comment)
         End Sub
     End Class

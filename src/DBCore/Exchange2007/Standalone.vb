@@ -85,9 +85,20 @@ Namespace Global.RendaVik.MachPanel.DBCore.Exchange2007
 #End Region
 
 #Region "PST jobs"
+        Private Const PSTJobSql As String = "SELECT * FROM PSTJobs WHERE JobId = @JobId"
+
         Public Shared Function GetPSTJobByJobId(ByVal JobId As String) As DataTable
-            Return General.GetRecords(Nothing, "SELECT * FROM PSTJobs WHERE JobId = @JobId", "@JobId", JobId)
+            Return General.GetRecords(Nothing, PSTJobSql, "@JobId", JobId)
         End Function
+
+        ''' <summary>The job's PST job row, or no row while no request was made for it.</summary>
+        Friend Shared Function FindPSTJob(ByVal JobId As String) As DataTable
+            Return General.GetTable(Nothing, PSTJobSql, "@JobId", JobId)
+        End Function
+
+        Friend Shared Sub UpdatePSTJobStatus(ByVal JobId As String, ByVal Status As MailboxPSTJobStatus, ByVal StatusComments As String)
+            General.Execute(Nothing, "UPDATE PSTJobs SET Status = @Status, StatusComments = @StatusComments WHERE JobId = @JobId", "@Status", Status.ToString, "@StatusComments", StatusComments, "@JobId", JobId)
+        End Sub
 
         ''' <summary>Export requests are named "J" and the job id without dashes, import requests without the "J".</summary>
         Friend Shared Function RequestName(ByVal JobId As String, ByVal JobType As Integer) As String
@@ -130,12 +141,12 @@ Namespace Global.RendaVik.MachPanel.DBCore.Exchange2007
 
         ''' <summary>Removes the request from the Exchange server, if one was made, and marks the jobs cancelled.</summary>
         Private Shared Sub CancelPstJob(ByVal JobId As String, ByVal JobType As Integer, ByVal Comment As String, ByVal MarkJobCancelled As Boolean)
-            Dim PSTJob As DataTable = General.GetTable(Nothing, "SELECT SGMemberId, Status FROM PSTJobs WHERE JobId = @JobId", "@JobId", JobId)
+            Dim PSTJob As DataTable = FindPSTJob(JobId)
             If PSTJob.Rows.Count > 0 Then
                 If PSTJob.Rows(0)("Status") <> MailboxPSTJobStatus.Removed.ToString Then
                     ExchangeServerOf(PSTJob.Rows(0)("SGMemberId")).RemoveRequest(RequestName(JobId, JobType))
                 End If
-                General.Execute(Nothing, "UPDATE PSTJobs SET Status = @Status, StatusComments = @Comment WHERE JobId = @JobId", "@Status", MailboxPSTJobStatus.Removed.ToString, "@Comment", Comment, "@JobId", JobId)
+                UpdatePSTJobStatus(JobId, MailboxPSTJobStatus.Removed, Comment)
             End If
             If MarkJobCancelled Then
                 UpdateJobStatus(JobId, GroupOperationStatus.Cancelled, Comment)
@@ -160,8 +171,10 @@ Namespace Global.RendaVik.MachPanel.DBCore.Exchange2007
 #End Region
 
 #Region "Servers"
+        Private Const SGMemberSql As String = "SELECT * FROM ExchangeServerGroupMembers WHERE SGMemberId = @SGMemberId"
+
         Public Shared Function GetExchangeServerGroupMember(ByVal SGMemberId As String) As SqlDataReader
-            Return General.GetReader("SELECT * FROM ExchangeServerGroupMembers WHERE SGMemberId = @SGMemberId", "@SGMemberId", SGMemberId)
+            Return General.GetReader(SGMemberSql, "@SGMemberId", SGMemberId)
         End Function
 
         ''' <summary>"server↝fqdn" of the domain's RPC virtual directory, else the member's own.</summary>
@@ -188,7 +201,7 @@ Namespace Global.RendaVik.MachPanel.DBCore.Exchange2007
             Public Sub New(ByVal SGMemberId As String, ByVal Load As Boolean)
                 Me.SGMemberId = SGMemberId
                 If Load Then
-                    Dim Row As DataRow = General.GetRecords(Nothing, "SELECT * FROM ExchangeServerGroupMembers WHERE SGMemberId = @SGMemberId", "@SGMemberId", SGMemberId).Rows(0)
+                    Dim Row As DataRow = General.GetRecords(Nothing, SGMemberSql, "@SGMemberId", SGMemberId).Rows(0)
                     ServerAlias = Row("ServerAlias")
                     CASExternalFQDN = Row("CASExternalFQDN").ToString
                     ProviderId = Row("ProviderId").ToString
