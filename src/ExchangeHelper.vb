@@ -2480,7 +2480,7 @@ Public Class ExchangeHelper
             dt.Columns("ForwardingEnabled").ColumnName = Resources.Content.ForwardingEnabled
             dt.Columns("ForwardTo").ColumnName = Resources.Content.DGN1110366
             dt.Columns("DeliverAndForward").ColumnName = Resources.Content.DeliverAndForward
-            If Helper.IsLoggedInAsCustomer() OrElse Helper.IsLoggedInAsReseller Then
+            If ExchangeHostingId = "0" AndAlso (Helper.IsLoggedInAsCustomer() OrElse Helper.IsLoggedInAsReseller) Then
                 dt.Columns.Remove("Company")
                 If Helper.IsLoggedInAsCustomer Then
                     dt.Columns.Remove("Customer")

@@ -31,11 +31,12 @@ Public Class ExportTests
     End Sub
 
     <Theory>
-    <InlineData("", "0", "[Mailbox|Mailbox Type|Forwarding Enabled|Forward To|Deliver and Forward|Company|Customer|Company Id|Owner Name|Customer Id|Organization:5]")>
-    <InlineData("Reseller", "0", "[Mailbox|Mailbox Type|Forwarding Enabled|Forward To|Deliver and Forward|Customer|Company Id|Owner Name|Customer Id|Organization:5]")>
-    <InlineData("Customer", "11", "[Mailbox|Mailbox Type|Forwarding Enabled|Forward To|Deliver and Forward|Company Id|Owner Name|Customer Id|Organization:1]")>
-    Public Sub GetDataToExportMailboxForwarding_AllHostingsByRole(ByVal Role As String, ByVal Customer As String, ByVal Expected As String)
-        Assert.Contains(Expected, PageHost.Render("job=ExportForwarding&hosting=0&role=" & Role & "&customer=" & Customer))
+    <InlineData("", "0", "0", "[Mailbox|Mailbox Type|Forwarding Enabled|Forward To|Deliver and Forward|Company|Customer|Company Id|Owner Name|Customer Id|Organization:5]")>
+    <InlineData("Reseller", "0", "0", "[Mailbox|Mailbox Type|Forwarding Enabled|Forward To|Deliver and Forward|Customer|Company Id|Owner Name|Customer Id|Organization:5]")>
+    <InlineData("Customer", "0", "11", "[Mailbox|Mailbox Type|Forwarding Enabled|Forward To|Deliver and Forward|Company Id|Owner Name|Customer Id|Organization:1]")>
+    <InlineData("Reseller", "7", "0", "[Mailbox|Mailbox Type|Forwarding Enabled|Forward To|Deliver and Forward:4]")>
+    Public Sub GetDataToExportMailboxForwarding_ColumnsByRoleAndHosting(ByVal Role As String, ByVal Hosting As String, ByVal Customer As String, ByVal Expected As String)
+        Assert.Contains(Expected, PageHost.Render("job=ExportForwarding&hosting=" & Hosting & "&role=" & Role & "&customer=" & Customer))
     End Sub
 
     <Fact>
