@@ -733,7 +733,7 @@ Public Class ExchangeHelper
         dt.AcceptChanges()
         dt.DefaultView.Sort = "ItemText Asc"
         Dim collection As New List(Of System.Web.UI.WebControls.ListItem)()
-        For Each DRow As DataRow In dt.Rows
+        For Each DRow As DataRowView In dt.DefaultView
             Dim item As New System.Web.UI.WebControls.ListItem
             item.Text = DRow("ItemText")
             item.Value = DRow("ItemValue")
@@ -829,7 +829,7 @@ Public Class ExchangeHelper
         Dt.AcceptChanges()
         Dt.DefaultView.Sort = "ItemText Asc"
         Dim collection As New List(Of System.Web.UI.WebControls.ListItem)()
-        For Each DRow As DataRow In Dt.Rows
+        For Each DRow As DataRowView In Dt.DefaultView
             Dim item As New System.Web.UI.WebControls.ListItem
             item.Text = DRow("ItemText")
             item.Value = DRow("ItemValue")
@@ -1046,7 +1046,7 @@ Public Class ExchangeHelper
         Dt.AcceptChanges()
         Dt.DefaultView.Sort = "ItemText Asc"
         Dim collection As New List(Of System.Web.UI.WebControls.ListItem)()
-        For Each DRow As DataRow In Dt.Rows
+        For Each DRow As DataRowView In Dt.DefaultView
             Dim item As New System.Web.UI.WebControls.ListItem
             item.Text = DRow("ItemText")
             item.Value = DRow("ItemValue")
@@ -1081,7 +1081,7 @@ Public Class ExchangeHelper
         Dt.AcceptChanges()
         Dt.DefaultView.Sort = "ItemText Asc"
         Dim collection As New List(Of System.Web.UI.WebControls.ListItem)()
-        For Each DRow As DataRow In Dt.Rows
+        For Each DRow As DataRowView In Dt.DefaultView
             Dim item As New System.Web.UI.WebControls.ListItem
             item.Text = DRow("ItemText")
             item.Value = DRow("ItemValue")
@@ -1142,7 +1142,7 @@ Public Class ExchangeHelper
         Dt.AcceptChanges()
         Dt.DefaultView.Sort = "ItemText Asc"
         Dim collection As New List(Of System.Web.UI.WebControls.ListItem)()
-        For Each DRow As DataRow In Dt.Rows
+        For Each DRow As DataRowView In Dt.DefaultView
             Dim item As New System.Web.UI.WebControls.ListItem
             item.Text = DRow("ItemText")
             item.Value = DRow("ItemValue")
@@ -1759,7 +1759,7 @@ Public Class ExchangeHelper
             trans.Rollback()
             Throw
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Throw
         Finally
             General.CloseConnection(Cn)
@@ -1800,7 +1800,7 @@ Public Class ExchangeHelper
             trans.Rollback()
             Throw
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Throw
         Finally
             General.CloseConnection(Cn)
@@ -2481,9 +2481,9 @@ Public Class ExchangeHelper
             dt.Columns("ForwardTo").ColumnName = Resources.Content.DGN1110366
             dt.Columns("DeliverAndForward").ColumnName = Resources.Content.DeliverAndForward
             If ExchangeHostingId = "0" AndAlso (Helper.IsLoggedInAsCustomer() OrElse Helper.IsLoggedInAsReseller) Then
-                dt.Columns.Remove("Company")
+                dt.Columns.Remove(Resources.Content.GN00001134)
                 If Helper.IsLoggedInAsCustomer Then
-                    dt.Columns.Remove("Customer")
+                    dt.Columns.Remove(Resources.Content.GN0000850)
                 End If
             End If
         Catch ex As Exception

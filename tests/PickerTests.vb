@@ -80,7 +80,7 @@ Public Class PickerTests
         Assert.Equal(8, List.Items.Count)
         Assert.DoesNotContain("All Staff", Texts(List))
         ExchangeHelper.PopulateMailboxesAndContacts(Picker, "100", "40", False, True, False)
-        Assert.Equal("Alice Smith - alice@acme.test (Mailbox); Bob Jones - bob@acme.test (Mailbox); Room Orion - orion@acme.test (Mailbox); Shared Desk - desk@acme.test (Mailbox); Admins - admins@acme.test (Group)", Texts(Picker))
+        Assert.Equal("Admins - admins@acme.test (Group); Alice Smith - alice@acme.test (Mailbox); Bob Jones - bob@acme.test (Mailbox); Room Orion - orion@acme.test (Mailbox); Shared Desk - desk@acme.test (Mailbox)", Texts(Picker))
         ExchangeHelper.PopulateMailboxesAndContacts(Picker, "100", "40", True, True, True, True)
         Assert.Equal(8, Picker.ListBox.Items.Count)
         Assert.Contains("Dynamic Sales", Texts(Picker))
