@@ -968,8 +968,8 @@ Public Class ExchangeHelper
     End Sub
     ''' <summary>
     ''' Mailboxes are always included. The flags add mail users, contacts and groups. Groups need
-    ''' IncludeDLs, types "0" and "2" pass, and "3" passes only with IncludeDynamicDL. The list
-    ''' itself is always excluded.
+    ''' IncludeDLs, distribution and security groups pass, and dynamic lists pass only with
+    ''' IncludeDynamicDL. The list itself is always excluded.
     ''' </summary>
     Public Shared Sub PopulateMailboxesAndContacts(ByRef UCSelectableSelected As SelectableUserControl, ByVal OrganizationID As String, ByVal DistListID As String, ByVal IncludeContacts As Boolean, ByVal IncludeDLs As Boolean, ByVal IncludeDynamicDL As Boolean, Optional ByVal IncludeMailUsers As Boolean = False)
         Dim DR As SqlDataReader
@@ -1030,7 +1030,7 @@ Public Class ExchangeHelper
             DR = Exchange2007.Standalone.GetDistributionLists(OrganizationID, "", "", "")
             While DR.Read
                 If DR("Disabled") = False Then
-                    If Not DR("DistListID") = DistListID And IncludeDLs And ((DR("DistributionListType") = "0") Or (DR("DistributionListType") = "2") Or (IncludeDynamicDL And DR("DistributionListType") = "3")) Then
+                    If Not DR("DistListID") = DistListID And IncludeDLs And ((DR("DistributionListType") = DistributionListType.DistributionGroup) Or (DR("DistributionListType") = DistributionListType.SecurityGroup) Or (IncludeDynamicDL And DR("DistributionListType") = DistributionListType.DynamicDL)) Then
                         Dim nRow As DataRow
                         nRow = Dt.NewRow
                         nRow.Item("ItemText") = DR("DistListName") & " - " & DR("EmailAddress") & " (Group)"
@@ -1837,7 +1837,8 @@ Public Class ExchangeHelper
     ''' <summary>
     ''' Chooses between the add form and the status form for a mailbox export job. If an action 53
     ''' job exists for the mailbox, the stored job and its PST job status fill the status form. If
-    ''' there is no job, or its group status is not 0, 1 or 4, the add form is shown with defaults.
+    ''' there is no job, or its group status is not Pending, Processing or Suspended, the add form
+    ''' is shown with defaults.
     ''' </summary>
     Public Shared Sub ExportPST(ByVal mailboxId As String, ByVal Btn_ResumePSTJob As LinkButton, ByVal Btn_SuspendPSTJob As LinkButton, ByVal TxBx_EmailaddressforPSTdownloadlink As TextBox, ByVal Div_AddPST As HtmlControl, _
                                 ByVal Div_UpdatePST As HtmlControl, ByVal Literal33 As Literal, ByVal Lbl_EmailaddressforPSTdownloadlink As Literal, ByVal HF_JobID As HiddenField, ByVal Btn_CancelPSTJob As LinkButton, _
@@ -1908,7 +1909,7 @@ Public Class ExchangeHelper
                     Lbl_StatusDetail.Text = statusComments
                     ' Suspended and SuspendedSystem offer Resume. Every other PST status offers
                     ' Suspend, and both buttons were hidden first.
-                    If jobstatus = [Enum].Parse(GetType(MailboxPSTJobStatus), MailboxPSTJobStatus.Suspended) Or jobstatus = [Enum].Parse(GetType(MailboxPSTJobStatus), MailboxPSTJobStatus.SuspendedSystem) Then
+                    If jobstatus = MailboxPSTJobStatus.Suspended Or jobstatus = MailboxPSTJobStatus.SuspendedSystem Then
                         Btn_ResumePSTJob.Visible = True
                     Else
                         Btn_SuspendPSTJob.Visible = True
@@ -1923,9 +1924,10 @@ Public Class ExchangeHelper
                     Dim jobstatus As GroupOperationStatus = [Enum].Parse(GetType(GroupOperationStatus), statusID)
                     Lbl_PSTJobStatus.Text = Resources.Content.ResourceManager.GetString(jobstatus.ToString)
                 End If
-                ' Only group statuses 0, 1 and 4 keep the status form. Any other status falls
-                ' through to the add form below, which hides the status div again.
-                If statusID = 4 Or statusID = 0 Or statusID = 1 Then
+                ' Only the Suspended, Pending and Processing group statuses keep the status form.
+                ' Any other status falls through to the add form below, which hides the status
+                ' div again.
+                If statusID = GroupOperationStatus.Suspended Or statusID = GroupOperationStatus.Pending Or statusID = GroupOperationStatus.Processing Then
                     Flag = True
                 End If
             Catch ex As Exception
@@ -2052,7 +2054,7 @@ Public Class ExchangeHelper
             Call BusinessObjects.ExchangeJobHandler.ProcessJobs(JobID, True)
             Dim dt1 As DataTable = Exchange2007.Standalone.GetPSTJobByJobId(JobID)
             Dim jobstatus As MailboxPSTJobStatus = [Enum].Parse(GetType(MailboxPSTJobStatus), dt1.Rows(0)("Status"))
-            If jobstatus <> [Enum].Parse(GetType(MailboxPSTJobStatus), MailboxPSTJobStatus.Removed) And jobstatus <> [Enum].Parse(GetType(MailboxPSTJobStatus), MailboxPSTJobStatus.Completed) And jobstatus <> [Enum].Parse(GetType(MailboxPSTJobStatus), MailboxPSTJobStatus.Processing) Then
+            If jobstatus <> MailboxPSTJobStatus.Removed And jobstatus <> MailboxPSTJobStatus.Completed And jobstatus <> MailboxPSTJobStatus.Processing Then
                 ' Job types other than 53 and 63 send no resume request, but the jobs are still
                 ' processed again below.
                 If dt1.Rows(0)("JobType") = 53 Then
@@ -2091,7 +2093,7 @@ Public Class ExchangeHelper
             Call BusinessObjects.ExchangeJobHandler.ProcessJobs(JobID, True)
             Dim dt1 As DataTable = Exchange2007.Standalone.GetPSTJobByJobId(JobID)
             Dim jobstatus As MailboxPSTJobStatus = [Enum].Parse(GetType(MailboxPSTJobStatus), dt1.Rows(0)("Status"))
-            If jobstatus <> [Enum].Parse(GetType(MailboxPSTJobStatus), MailboxPSTJobStatus.Suspended) And jobstatus <> [Enum].Parse(GetType(MailboxPSTJobStatus), MailboxPSTJobStatus.Removed) And jobstatus <> [Enum].Parse(GetType(MailboxPSTJobStatus), MailboxPSTJobStatus.Completed) And jobstatus <> [Enum].Parse(GetType(MailboxPSTJobStatus), MailboxPSTJobStatus.Processing) Then
+            If jobstatus <> MailboxPSTJobStatus.Suspended And jobstatus <> MailboxPSTJobStatus.Removed And jobstatus <> MailboxPSTJobStatus.Completed And jobstatus <> MailboxPSTJobStatus.Processing Then
                 If dt1.Rows(0)("JobType") = 53 Then
                     Exchange2007.Standalone.SuspendMailboxExportRequest(SGMemberId, JobID, UPN)
                 ElseIf dt1.Rows(0)("JobType") = 63 Then
