@@ -1279,7 +1279,7 @@ Public Class ExchangeHelper
         Dim MailboxName As String = ""
         Dim DR As SqlDataReader
         Dim ServerAlias, ServerAliasFQDN As String
-        Dim flag As Boolean = True
+        Dim Succeeded As Boolean = True
         Dim rpcServerFQDN As String = ""
         ServerAlias = ""
         ServerAliasFQDN = ""
@@ -1307,11 +1307,11 @@ Public Class ExchangeHelper
             rpcServerFQDN = rpcServerFQDN.Replace(RPCServerName & "↝", "")
 
             'Start : Patch To Fetch Array First
-            Dim val = Exchange2007.Standalone.GetCASArrayFQDN(SGrecord, ADDomainId)
+            Dim CASArrayFQDN = Exchange2007.Standalone.GetCASArrayFQDN(SGrecord, ADDomainId)
             ' A non-empty CAS array FQDN takes priority. Otherwise the RPC server name is used, so
             ' the CASExternalFQDN value read above is always replaced.
-            If val <> "" Then
-                ServerAliasFQDN = val
+            If CASArrayFQDN <> "" Then
+                ServerAliasFQDN = CASArrayFQDN
 
             Else
                 ServerAliasFQDN = RPCServerName
@@ -1335,7 +1335,7 @@ Public Class ExchangeHelper
             Exchange2007.Common.RegisteryFileGenerator((MailboxName & "_" & MailBoxId), PATHName, OutLookVersion)
             Exchange2007.Common.CreateZipFile(PATHName)
         Catch ex As Exception
-            flag = False
+            Succeeded = False
             Try
                 ' On failure, the half-built folder is removed. Errors from that cleanup are
                 ' ignored so the original exception is the one reported.
@@ -1351,7 +1351,7 @@ Public Class ExchangeHelper
                 Throw ex
             End If
         End Try
-        If flag Then
+        If Succeeded Then
             ' The session path is built from the same "Setup-" & name & "_" & id parts as
             ' PATHName. If the folder naming changes, this path has to change with it.
             HttpContext.Current.Session("fileUrl") = "~/Cache/Temp/Setup-" & MailboxName & "_" & MailBoxId & ".zip"
@@ -1819,8 +1819,8 @@ Public Class ExchangeHelper
         Try
             Dim strError As String = String.Empty
             For Each item As System.Web.UI.WebControls.ListItem In SelectedValuesAMAPON
-                For Each item1 As System.Web.UI.WebControls.ListItem In SelectedValuesAMAPOFF
-                    If item.Value.ToLower.Equals(item1.Value.ToLower) Then
+                For Each offItem As System.Web.UI.WebControls.ListItem In SelectedValuesAMAPOFF
+                    If item.Value.ToLower.Equals(offItem.Value.ToLower) Then
                         strError += Resources.Content.strItemExistsInBoth.Replace("%item%", item.Text) & "<br/>"
                         Exit For 'Move to next item
                     End If
@@ -1863,13 +1863,13 @@ Public Class ExchangeHelper
             Dim status As String = String.Empty
             Dim statusComments As String = String.Empty
             Dim logLastEntry As String = String.Empty
-            Dim Flag As Boolean = False
+            Dim JobRunning As Boolean = False
             Btn_ResumePSTJob.Visible = False
             Btn_SuspendPSTJob.Visible = False
             TxBx_EmailaddressforPSTdownloadlink.Text = ""
             Try
                 ' A missing job surfaces as an exception whose text contains "No records found".
-                ' The outer Catch swallows only that case, which leaves Flag False.
+                ' The outer Catch swallows only that case, which leaves JobRunning False.
                 Using DR As SqlDataReader = Common.GetJobByAccountIdAndActionType(mailboxId, 53)
                     DR.Read()
                     Div_AddPST.Style.Add("Display", "none")
@@ -1928,7 +1928,7 @@ Public Class ExchangeHelper
                 ' Any other status falls through to the add form below, which hides the status
                 ' div again.
                 If statusID = GroupOperationStatus.Suspended Or statusID = GroupOperationStatus.Pending Or statusID = GroupOperationStatus.Processing Then
-                    Flag = True
+                    JobRunning = True
                 End If
             Catch ex As Exception
                 If ex.ToString.Contains("No records found") Then
@@ -1937,7 +1937,7 @@ Public Class ExchangeHelper
                 End If
             End Try
 
-            If Not Flag Then
+            If Not JobRunning Then
                 Div_AddPST.Style.Add("Display", "''")
                 Div_UpdatePST.Style.Add("Display", "none")
                 Btn_SavePST.Visible = True
