@@ -1365,13 +1365,13 @@ Public Class ExchangeHelper
     ''' </summary>
     Public Shared Sub HandleAddEmailAddressError(ByVal ex As Exception, ByVal Master As MasterPage)
         If ex.InnerException IsNot Nothing And ex.Message = String.Empty Then
-            If ex.InnerException.Message.ToString.ToLower.Contains("is already present in the collection") Then
+            If ex.InnerException.Message.ToLower.Contains("is already present in the collection") Then
                 Helper.Msg_Error(Master, Resources.Content.EGN0000001 & " " & Resources.Content.EN0012)
             Else
                 Helper.Msg_Error(Master, Resources.Content.EGN0000001 & " " & ex.InnerException.ToString)
             End If
         Else
-            If ex.Message.ToString.ToLower.Contains("is already present in the collection") Then
+            If ex.Message.ToLower.Contains("is already present in the collection") Then
                 Helper.Msg_Error(Master, Resources.Content.EGN0000001 & " " & Resources.Content.EN0012)
             ElseIf ex.Message.Contains("EmailAddresses") And ex.Message.Contains("already") Then
                 Helper.Msg_Error(Master, Resources.Content.EGN0000001 & " " & Resources.Content.EN0012)
@@ -1386,9 +1386,9 @@ Public Class ExchangeHelper
     ''' Matching ignores case, and both phrases in a pair must appear.
     ''' </summary>
     Public Shared Sub HandleMailContactError(ByVal ex As Exception, ByVal master As MasterPage, ByVal ExternalEmail As String, ByVal PrimaryEmail As String)
-        If ex.Message.ToString.ToLower.Contains("active directory operation failed") And ex.Message.ToString.ToLower.Contains("already exists") Then
+        If ex.Message.ToLower.Contains("active directory operation failed") And ex.Message.ToLower.Contains("already exists") Then
             Helper.Msg_Error(master, Resources.Content.EGN0000001 & " " & ExternalEmail & " " & Resources.Content.Err123) 'Primary SMTP Email already in use.
-        ElseIf ex.Message.ToString.ToLower.Contains("the proxy address") And ex.Message.ToString.ToLower.Contains("already being used by") Then
+        ElseIf ex.Message.ToLower.Contains("the proxy address") And ex.Message.ToLower.Contains("already being used by") Then
             Helper.Msg_Error(master, Resources.Content.EGN0000001 & " " & ExternalEmail & " " & Resources.Content.Err124) 'Primary SMTP Email already enabled for the same recipient.
         Else
             Helper.Msg_Error(master, Resources.Content.EGN0000001 & " " & ex.Message)
@@ -1956,8 +1956,7 @@ Public Class ExchangeHelper
     ''' </summary>
     Public Shared Sub SaveExportPST(ByVal TxBx_BadItemLimitText As String, ByVal TxBx_EmailaddressforPSTdownloadlinkText As String, ByVal HF_MailboxID As String, ByVal CompanyId As String, ByVal CustomerId As String, ByVal ActionBy As String, ByVal Lbl_MailboxText As String, ByVal AuditAccount As String, ByVal ExchHostingId As String, Optional ByVal ActionData As String = "Normal")
         Try
-            Dim comments As String = String.Empty
-            comments = TxBx_BadItemLimitText + "↝" + TxBx_EmailaddressforPSTdownloadlinkText.Trim.TrimEnd(",").Replace(" ", "").ToString
+            Dim comments As String = TxBx_BadItemLimitText + "↝" + TxBx_EmailaddressforPSTdownloadlinkText.Trim.TrimEnd(",").Replace(" ", "")
             Dim DisplayName As String = String.Empty
             Dim UPN As String = String.Empty
             Dim OrganizationID As String = String.Empty
@@ -2079,7 +2078,7 @@ Public Class ExchangeHelper
             Dim SGMemberId As String = String.Empty
             Dim Status As String = String.Empty
             Dim UPN As String
-            Dim RequestID As String = "J" + JobID.ToString.Replace("-", "")
+            Dim RequestID As String = "J" + JobID.Replace("-", "")
             Dim MailboxId As String = String.Empty
             Dim dt As DataTable = Exchange2007.Standalone.GetPSTJobByJobId(JobID)
             SGMemberId = dt.Rows(0)("SGMemberId")
@@ -2097,7 +2096,7 @@ Public Class ExchangeHelper
                 If dt1.Rows(0)("JobType") = 53 Then
                     Exchange2007.Standalone.SuspendMailboxExportRequest(SGMemberId, JobID, UPN)
                 ElseIf dt1.Rows(0)("JobType") = 63 Then
-                    RequestID = JobID.ToString.Replace("-", "")
+                    RequestID = JobID.Replace("-", "")
                     Exchange2007.Standalone.SuspendMailboxImportRequest(SGMemberId, JobID, UPN)
                 End If
                 Call BusinessObjects.ExchangeJobHandler.ProcessJobs(JobID, True)
@@ -2133,8 +2132,7 @@ Public Class ExchangeHelper
         End Try
         If dt IsNot Nothing Then
             Try
-                Dim login As String = String.Empty
-                login = dt.Rows(0)("AccountId")
+                Dim login As String = dt.Rows(0)("AccountId")
                 If dt.Rows(0)("ActionType") = 53 Then
                     ' For export jobs, the job's AccountId is used as the mailbox id to look up
                     ' the name and UPN for the audit text.
@@ -2265,7 +2263,6 @@ Public Class ExchangeHelper
         End Try
         Try
             Dim dt2 As DataTable = Exchange2007.HMC40.GetSendOnBehalfPermissionsToExport(Nothing, OrganizationId, CompanyId:=CompanyId, CustomerName:=CustomerName, OrganizationName:=OrganizationName, DomainName:=DomainName, UPN:=UPN)
-            dv = Nothing
             dv = dt2.DefaultView
             If Helper.IsLoggedInAsCustomer Then
                 If CustomerId > 0 Then
@@ -2313,7 +2310,6 @@ Public Class ExchangeHelper
         End Try
         Try
             Dim dt3 As DataTable = Exchange2007.HMC40.GetFullAccessPermissionsToExport(Nothing, OrganizationId, CompanyId:=CompanyId, CustomerName:=CustomerName, OrganizationName:=OrganizationName, DomainName:=DomainName, UPN:=UPN)
-            dv = Nothing
             dv = dt3.DefaultView
             If Helper.IsLoggedInAsCustomer Then
                 If CustomerId > 0 Then
@@ -2358,7 +2354,6 @@ Public Class ExchangeHelper
         End Try
         Try
             Dim dt4 As DataTable = Exchange2007.HMC40.GetCalendarPermissionsToExport(Nothing, OrganizationId, CompanyId:=CompanyId, CustomerName:=CustomerName, OrganizationName:=OrganizationName, DomainName:=DomainName, UPN:=UPN)
-            dv = Nothing
             dv = dt4.DefaultView
             If Helper.IsLoggedInAsCustomer Then
                 If CustomerId > 0 Then
